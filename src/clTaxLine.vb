@@ -128,6 +128,7 @@ Public Class clTaxLine
                 Dim newItem As New clTaxLineDetail
                 newItem.DefinitionName = ctrTaxCode.Definition(i).DefinitionName
                 newItem.Status = ctrTaxCode.Definition(i).Status
+                newItem.Refundable = ctrTaxCode.Definition(i).Refundable
                 ' Source exemptions are checked first, then item exemptions. Either one marks the
                 ' detail Exempt, and both flags can be True together.
                 If oSourceExemptions.IsExempt(newItem.DefinitionName) Then
@@ -153,7 +154,6 @@ Public Class clTaxLine
                 End If
                 newItem.Rate = ctrTaxCode.Definition(i).Rate
                 newItem.Included = ctrTaxCode.Definition(i).Included
-                newItem.Refundable = ctrTaxCode.Definition(i).Refundable
                 newItem.LinkedAccount = ctrTaxCode.Definition(i).LinkedAccount
                 newItem.AmountFromForm = m_decLineAmount
                 InnerList.Add(newItem)

@@ -13,7 +13,7 @@ Public Module TaxDatabase
     Public ReadOnly Sample As String = Start(True,
         "INSERT INTO tblTaxDef VALUES ('GST', 2310, 2300), ('PST', 2410, 2400);" &
         "INSERT INTO tblTaxCodes VALUES ('GST', 'GST 5%', 0), ('GP', 'GST 5% and PST 7.5%', 1), ('IN', 'GST and PST included', 1), ('NT', 'Not taxable', 1), ('P', 'GST 5% refundable', 2);" &
-        "INSERT INTO tblTaxCodeExt VALUES ('GST', 'GST', 0, 5, 0, 0), ('GP', 'GST', 0, 5, 0, 0), ('GP', 'PST', 0, 7.5, 0, 0), ('IN', 'GST', 0, 5, 1, 0), ('IN', 'PST', 0, 7.5, 1, 0), ('NT', 'GST', 1, 5, 0, 0), ('P', 'GST', 0, 5, 0, 1);")
+        "INSERT INTO tblTaxCodeExt VALUES ('GST', 'GST', 0, 5, 0, 0), ('GP', 'GST', 0, 5, 0, 0), ('GP', 'PST', 0, 7.5, 0, 0), ('IN', 'GST', 0, 5, 1, 0), ('IN', 'PST', 0, 7.5, 1, 1), ('NT', 'GST', 1, 5, 0, 0), ('P', 'GST', 0, 5, 0, 1);")
 
     ''' <summary>
     ''' Starts a stand-in on a new database, with the tax tables when asked, runs the SQL on it
