@@ -25,7 +25,7 @@ Public Class clTaxLine
         oTaxCodes = TaxCodes
         oSourceExemptions = SourceExemptions
         If ItemExemptions Is Nothing = False Then
-            oItemExemptions = CType(ItemExemptions, clTaxExemptions)
+            oItemExemptions = ItemExemptions
         Else
             oItemExemptions = Nothing
         End If
