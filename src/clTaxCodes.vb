@@ -30,12 +30,12 @@ Public Class clTaxCodes
             If cn.State <> ConnectionState.Open Then
                 cn.Open()
             End If
-            Dim cmd As SqlClient.SqlCommand
+            Dim cmd As SqlCommand
             Dim cmd1 As SqlCommand
 
             ' A code is loaded when its journal matches the type or is 0, which
             ' PL_TaxCodeJournalAllowedIn names AllJournals.
-            cmd = New SqlClient.SqlCommand("SELECT strTaxCode,strDescription FROM tblTaxCodes WHERE ((tblTaxCodes.intAllowedJournals = @SQJournal) OR (tblTaxCodes.intAllowedJournals = 0)) ORDER BY strTaxCode", cn)
+            cmd = New SqlCommand("SELECT strTaxCode,strDescription FROM tblTaxCodes WHERE ((tblTaxCodes.intAllowedJournals = @SQJournal) OR (tblTaxCodes.intAllowedJournals = 0)) ORDER BY strTaxCode", cn)
             ' PL_TaxType values line up with PL_TaxCodeJournalAllowedIn (Sales 1, Purchases 2), so
             ' the enum is compared directly with intAllowedJournals.
             cmd.Parameters.AddWithValue("@SQJournal", TransactionType)
