@@ -279,7 +279,7 @@ Public Class clTaxLineDetail
     ''' </summary>
     Public Function ReturnTaxAmount() As Decimal
         If m_blnManualTax Then
-            'decValue has been set, already rounded
+            'The manual amount has been set, already rounded
             Return m_decManualTaxAmount
         End If
         'Calculate the amount here
